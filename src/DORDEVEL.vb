@@ -246,6 +246,7 @@ Public Class DORDEVEL
 
         Dim bDirectoryFound As Boolean
         Dim sDirectory As String
+        Dim sType As String
 
         Try
             ' Only a backslash separates folders. Without one, LastIndexOf gives -1 and Substring
@@ -264,15 +265,14 @@ Public Class DORDEVEL
         If Not bDirectoryFound Then Return 2
 
         Try
-            ' mOutputType is set before the check, so a 4 leaves it holding the rejected extension
-            ' while mOutputFile keeps its earlier value. With no dot the whole path is taken as
-            ' the extension, and it then fails the check.
-            mOutputType = sFile.Substring(sFile.LastIndexOf(".") + 1).ToLower
+            ' The type is kept only with the file, so a 4 leaves both as they were. With no dot
+            ' the whole path is taken as the extension, and it then fails the check.
+            sType = sFile.Substring(sFile.LastIndexOf(".") + 1).ToLower
         Catch ex As Exception
             Return 3
         End Try
 
-        Select Case mOutputType
+        Select Case sType
             Case "pdf", "xls", "doc", "rtf", "html", "htm"
 
             Case Else
@@ -280,6 +280,7 @@ Public Class DORDEVEL
         End Select
 
         mOutputFile = sFile
+        mOutputType = sType
 
         Return 0
 

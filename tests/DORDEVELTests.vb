@@ -121,4 +121,12 @@ Public Class DORDEVELTests
         mReport.AddParameter("P", sValue)
         Assert.Equal(nCode, mReport.OpenReport())
     End Sub
+
+    <Fact>
+    Public Sub ARejectedOutputFileKeepsTheOutputType()
+        Prepare(Orders)
+        Assert.Equal(4, mReport.SetOutputFile(Backslashed("r.txt")))
+        Assert.Equal(0, mReport.RunReport())
+        Assert.StartsWith("format: PortableDocFormat", Output())
+    End Sub
 End Class
