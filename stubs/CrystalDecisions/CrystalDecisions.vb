@@ -13,7 +13,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
         ''' <summary>
         ''' Reads one item a line, fields separated by "|": "table|name[|server|database]",
         ''' "parameter|name|FieldValueType|prompt|linked|editable" and, after a parameter,
-        ''' "default|value[|description]". Blank lines are skipped; any other line throws.
+        ''' "default|value[|description]" or a saved "current|value". Blank lines are skipped; any
+        ''' other line throws.
         ''' </summary>
         Public Sub Load(ByVal sFile As String)
 
@@ -44,6 +45,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
                     oDefault.Value = sFields(1)
                     If sFields.Length = 3 Then oDefault.Description = sFields(2)
                     oParam.DefaultValues.Add(oDefault)
+                ElseIf sFields(0) = "current" AndAlso oParam IsNot Nothing AndAlso sFields.Length = 2 Then
+                    oParam.CurrentValues.Add(New ParameterDiscreteValue With {.Value = sFields(1)})
                 Else
                     Throw New FormatException("Not a report definition line: " & sLine)
                 End If
