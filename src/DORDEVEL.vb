@@ -504,11 +504,12 @@ Public Class DORDEVEL
                     Return 9
                 End Try
 
-                ' With exactly one current value, that item is overwritten in place. A fresh item
-                ' is added below only when there are none.
+                ' With exactly one current value, that item is overwritten in place. Otherwise the
+                ' values are cleared, and a fresh item is added below.
                 If oCurVals.Count = 1 Then
                     oCurValsItem = oCurVals.Item(0)
                 Else
+                    oCurVals.Clear()
                     oCurValsItem = New ParameterDiscreteValue
                 End If
                 Select Case oParam.ValueType
@@ -807,6 +808,7 @@ Public Class DORDEVEL
                 If oCurVals.Count = 1 Then
                     oCurValsItem = oCurVals.Item(0)
                 Else
+                    oCurVals.Clear()
                     oCurValsItem = New ParameterDiscreteValue
                 End If
                 Select Case oParam.ValueType

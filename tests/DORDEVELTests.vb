@@ -68,7 +68,7 @@ Public Class DORDEVELTests
 
     <Fact>
     Public Sub RunsTheReportInOneStep()
-        Prepare(Orders, "parameter|Copies|Int32sField|Copies|False|True",
+        Prepare(Orders, "parameter|Copies|Int32sField|Copies|False|True", "current|1", "current|3",
                 "parameter|Draft|BooleanField|Draft|False|True")
         mReport.AddParameter("Copies", "2.5")
         mReport.AddParameter("Draft", "false")
@@ -98,10 +98,12 @@ Public Class DORDEVELTests
 
     <Fact>
     Public Sub ExportsTheOpenedReportOnce()
-        Prepare(Orders)
+        Prepare(Orders, "parameter|Region|StringField|Region|False|True", "current|North", "current|South")
+        mReport.AddParameter("Region", "East")
         Assert.Equal(0, mReport.OpenReport())
         Assert.Equal(0, mReport.RunOpenReport())
         Assert.StartsWith("format: PortableDocFormat", Output())
+        Assert.Contains("parameter Region: East" & Environment.NewLine, Output())
         Assert.Equal(1, mReport.RunOpenReport())
     End Sub
 
