@@ -417,8 +417,8 @@ Public Class DORDEVEL
             Dim tb As CrystalDecisions.CrystalReports.Engine.Table
             For Each tb In oReportDoc.Database.Tables
 
-                ' con is one shared ConnectionInfo, so once the fallback server is set below,
-                ' every table handled after this one is given that server too.
+                ' con is one shared ConnectionInfo, so the fallback server set below is put back
+                ' to the one from SetDatabase before the next table.
                 tb.LogOnInfo.ConnectionInfo = con
                 tb.ApplyLogOnInfo(tb.LogOnInfo)
 
@@ -433,6 +433,7 @@ Public Class DORDEVEL
                     con.ServerName = "reportserver.example"
                     tb.LogOnInfo.ConnectionInfo = con
                     tb.ApplyLogOnInfo(tb.LogOnInfo)
+                    con.ServerName = msDBServer
                 End If
             Next
             oParams = oReportDoc.DataDefinition.ParameterFields
