@@ -152,7 +152,7 @@ Public Class DORDEVEL
                                                  ByVal nDefaultValue As Integer) As String
 
         Dim oDefaults As ParameterValues = Nothing
-        Dim nDefault As ParameterDiscreteValue
+        Dim oDefault As ParameterDiscreteValue
 
         If nItem < 1 Then Return ""
         Try
@@ -168,8 +168,8 @@ Public Class DORDEVEL
         Try
             ' ParameterValues is 0-based while nDefaultValue is 1-based, so default 1 is Item(0).
             ' A default that is not a discrete value fails the cast and gives "".
-            nDefault = oDefaults.Item(nDefaultValue - 1)
-            Return nDefault.Value.ToString
+            oDefault = oDefaults.Item(nDefaultValue - 1)
+            Return oDefault.Value.ToString
         Catch ex As Exception
             Return ""
         End Try
@@ -181,7 +181,7 @@ Public Class DORDEVEL
           ByVal nDefaultValue As Integer) As String
 
         Dim oDefaults As ParameterValues = Nothing
-        Dim nDefault As ParameterDiscreteValue
+        Dim oDefault As ParameterDiscreteValue
 
         If nItem < 1 Then Return ""
         Try
@@ -195,9 +195,9 @@ Public Class DORDEVEL
         If nDefaultValue < 1 Then Return ""
 
         Try
-            nDefault = oDefaults.Item(nDefaultValue - 1)
+            oDefault = oDefaults.Item(nDefaultValue - 1)
             ' A default with no description gives "" through the caught exception.
-            Return nDefault.Description.ToString
+            Return oDefault.Description.ToString
         Catch ex As Exception
             Return ""
         End Try
