@@ -827,7 +827,7 @@ Public Class DORDEVEL
                         End Try
                     Case FieldValueType.CurrencyField
                         Try
-                            oCurValsItem.Value = CDbl(Val(sValue))
+                            oCurValsItem.Value = Val(sValue)
                         Catch ex As Exception
                             oCurValsItem = Nothing
                             oCurVals = Nothing
@@ -880,7 +880,7 @@ Public Class DORDEVEL
                         End Try
                     Case FieldValueType.NumberField
                         Try
-                            oCurValsItem.Value = CDbl(Val(sValue))
+                            oCurValsItem.Value = Val(sValue)
                         Catch ex As Exception
                             oCurValsItem = Nothing
                             oCurVals = Nothing
