@@ -443,10 +443,7 @@ Public Class DORDEVEL
         End Try
 
         If bSuccess = False Then
-            Try
-                oParams = Nothing
-            Catch ex As Exception
-            End Try
+            oParams = Nothing
             Try
                 oReportDoc.Close()
             Catch ex As Exception
