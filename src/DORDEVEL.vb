@@ -251,7 +251,7 @@ Public Class DORDEVEL
         Try
             ' Only a backslash separates folders. Without one, LastIndexOf gives -1 and Substring
             ' then throws.
-            sDirectory = sFile.Substring(0, (sFile.LastIndexOf("\")))
+            sDirectory = sFile.Substring(0, sFile.LastIndexOf("\"))
         Catch ex As Exception
             Return 1
         End Try
@@ -718,7 +718,7 @@ Public Class DORDEVEL
 
         Try
             mOpenReport.Close()
-        Catch ex1 As Exception
+        Catch ex As Exception
         End Try
         mOpenReport = Nothing
 
@@ -974,7 +974,7 @@ Public Class DORDEVEL
 
         Try
             oReportDoc.Close()
-        Catch ex1 As Exception
+        Catch ex As Exception
         End Try
         oReportDoc = Nothing
 
